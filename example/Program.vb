@@ -36,7 +36,6 @@ Module Program
     Next
 
     Job.SetIsRunning(settings.DSN, programmId, False)
-    Console.WriteLine("CheckIsRunning: " & Job.CheckIsRunning(settings.DSN, programmId).ToString)
 
   End Sub
 
