@@ -181,7 +181,6 @@ Public Class Job
 
       Dim cmd As SqlCommand = New SqlCommand
       Dim sqlDA As New SqlDataAdapter
-      Dim ds As New DataSet
 
       conn.Open()
       cmd.CommandType = CommandType.StoredProcedure
@@ -209,7 +208,6 @@ Public Class Job
 
       Dim cmd As SqlCommand = New SqlCommand
       Dim sqlDA As New SqlDataAdapter
-      Dim ds As New DataSet
 
       conn.Open()
       cmd.CommandType = CommandType.StoredProcedure
@@ -234,7 +232,6 @@ Public Class Job
 
       Dim cmd As SqlCommand = New SqlCommand
       Dim sqlDA As New SqlDataAdapter
-      Dim ds As New DataSet
 
       conn.Open()
       cmd.CommandType = CommandType.StoredProcedure
